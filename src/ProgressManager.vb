@@ -1,0 +1,109 @@
+Imports System.Windows.Forms
+Imports SolbeLia.Interfaces.Application
+
+Namespace Global.SolbeLia.Wpf.AutomateWorks.UserInterface
+
+    Public Class ProgressState
+        Public Property Header As String
+        Public Property Message As String
+        Public Property IsIndeterminate As Boolean
+        Public Property Minimum As Integer
+        Public Property Maximum As Integer
+        Public Property Value As Integer
+    End Class
+
+    ''' <summary>
+    ''' Shows the progress window on a UI thread of its own and hands it each new ProgressState.
+    ''' </summary>
+    Public Class ProgressManager
+        Private _progressState As ProgressState
+        Private _window As ProgressWindow
+        Private _closed As Boolean
+
+        ''' <summary>Called by the window's Cancel button.</summary>
+        Public Property CancelAction As Action
+
+        Public Sub New(application As Library.Application.Application)
+        End Sub
+
+        ''' <summary>Settable from any thread, before the window exists too; ignored after CloseWindow.</summary>
+        Public Property ProgressState As ProgressState
+            Get
+                Return _progressState
+            End Get
+            Set(value As ProgressState)
+                If _closed Then Return
+                _progressState = value
+                Dim window = _window
+                If window IsNot Nothing Then window.BeginInvoke(Sub() window.Display(value))
+            End Set
+        End Property
+
+        ''' <summary>Returns once the window is shown; throws what kept it from showing.</summary>
+        Public Sub ShowWindow()
+            Dim shown As New Threading.ManualResetEventSlim
+            Dim failure As Exception = Nothing
+            Dim thread As New Threading.Thread(
+                Sub()
+                    Try
+                        Dim window As New ProgressWindow(Me)
+                        AddHandler window.Shown, Sub()
+                                                     _window = window
+                                                     window.Display(_progressState)
+                                                     shown.Set()
+                                                 End Sub
+                        Windows.Forms.Application.Run(window)
+                    Catch ex As Exception
+                        failure = ex
+                        shown.Set()
+                    End Try
+                End Sub) With {.IsBackground = True}
+            thread.SetApartmentState(Threading.ApartmentState.STA)
+            thread.Start()
+            shown.Wait()
+            If failure IsNot Nothing Then Throw failure
+        End Sub
+
+        Public Sub CloseWindow()
+            _closed = True
+            Dim window = _window
+            If window IsNot Nothing Then window.BeginInvoke(Sub() window.Close())
+        End Sub
+    End Class
+
+    ''' <summary>The progress window: header, message, progress bar and a Cancel button.</summary>
+    Friend Class ProgressWindow
+        Inherits Form
+
+        Private ReadOnly _header As New Label With {.Location = New Drawing.Point(12, 12), .Size = New Drawing.Size(376, 20)}
+        Private ReadOnly _message As New Label With {.Location = New Drawing.Point(12, 36), .Size = New Drawing.Size(376, 20)}
+        Private ReadOnly _bar As New ProgressBar With {.Location = New Drawing.Point(12, 62), .Size = New Drawing.Size(376, 22)}
+        Private ReadOnly _cancel As New Button With {.Location = New Drawing.Point(313, 94), .Text = "Cancel"}
+
+        Public Sub New(manager As ProgressManager)
+            Text = "AutomateWorks"
+            ClientSize = New Drawing.Size(400, 128)
+            FormBorderStyle = FormBorderStyle.FixedDialog
+            Controls.AddRange({_header, _message, _bar, _cancel})
+            AddHandler _cancel.Click, Sub() manager.CancelAction?.Invoke()
+        End Sub
+
+        Public Sub Display(state As ProgressState)
+            If state Is Nothing Then Return
+            _header.Text = state.Header
+            _message.Text = state.Message
+            _bar.Style = If(state.IsIndeterminate, ProgressBarStyle.Marquee, ProgressBarStyle.Continuous)
+            _bar.Minimum = state.Minimum
+            _bar.Maximum = state.Maximum
+            _bar.Value = state.Value
+        End Sub
+    End Class
+
+    Public Class UserInterfaceFactory
+        Implements IUserInterfaceFactory
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+End Namespace
