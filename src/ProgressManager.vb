@@ -13,12 +13,12 @@ Namespace Global.SolbeLia.Wpf.AutomateWorks.UserInterface
     End Class
 
     ''' <summary>
-    ''' Shows the progress window on a UI thread of its own and hands it each new ProgressState.
+    ''' Shows the progress window on a UI thread of its own; the window polls ProgressState.
     ''' </summary>
     Public Class ProgressManager
         Private _progressState As ProgressState
-        Private _window As ProgressWindow
-        Private _closed As Boolean
+        Private _thread As Threading.Thread
+        Friend Closed As Boolean
 
         ''' <summary>Called by the window's Cancel button.</summary>
         Public Property CancelAction As Action
@@ -32,10 +32,7 @@ Namespace Global.SolbeLia.Wpf.AutomateWorks.UserInterface
                 Return _progressState
             End Get
             Set(value As ProgressState)
-                If _closed Then Return
-                _progressState = value
-                Dim window = _window
-                If window IsNot Nothing Then window.BeginInvoke(Sub() window.Display(value))
+                If Not Closed Then _progressState = value
             End Set
         End Property
 
@@ -43,31 +40,27 @@ Namespace Global.SolbeLia.Wpf.AutomateWorks.UserInterface
         Public Sub ShowWindow()
             Dim shown As New Threading.ManualResetEventSlim
             Dim failure As Exception = Nothing
-            Dim thread As New Threading.Thread(
+            _thread = New Threading.Thread(
                 Sub()
                     Try
                         Dim window As New ProgressWindow(Me)
-                        AddHandler window.Shown, Sub()
-                                                     _window = window
-                                                     window.Display(_progressState)
-                                                     shown.Set()
-                                                 End Sub
+                        AddHandler window.Shown, Sub() shown.Set()
                         Windows.Forms.Application.Run(window)
                     Catch ex As Exception
                         failure = ex
                         shown.Set()
                     End Try
                 End Sub) With {.IsBackground = True}
-            thread.SetApartmentState(Threading.ApartmentState.STA)
-            thread.Start()
+            _thread.SetApartmentState(Threading.ApartmentState.STA)
+            _thread.Start()
             shown.Wait()
             If failure IsNot Nothing Then Throw failure
         End Sub
 
+        ''' <summary>Closes the window and waits for its thread to end.</summary>
         Public Sub CloseWindow()
-            _closed = True
-            Dim window = _window
-            If window IsNot Nothing Then window.BeginInvoke(Sub() window.Close())
+            Closed = True
+            _thread.Join()
         End Sub
     End Class
 
@@ -79,6 +72,7 @@ Namespace Global.SolbeLia.Wpf.AutomateWorks.UserInterface
         Private ReadOnly _message As New Label With {.Location = New Drawing.Point(12, 36), .Size = New Drawing.Size(376, 20)}
         Private ReadOnly _bar As New ProgressBar With {.Location = New Drawing.Point(12, 62), .Size = New Drawing.Size(376, 22)}
         Private ReadOnly _cancel As New Button With {.Location = New Drawing.Point(313, 94), .Text = "Cancel"}
+        Private ReadOnly _timer As New Timer With {.Interval = 100, .Enabled = True}
 
         Public Sub New(manager As ProgressManager)
             Text = "AutomateWorks"
@@ -86,9 +80,18 @@ Namespace Global.SolbeLia.Wpf.AutomateWorks.UserInterface
             FormBorderStyle = FormBorderStyle.FixedDialog
             Controls.AddRange({_header, _message, _bar, _cancel})
             AddHandler _cancel.Click, Sub() manager.CancelAction?.Invoke()
+            ' The window takes the newest state on its own thread, and closes once the manager is closed.
+            AddHandler _timer.Tick, Sub()
+                                        If manager.Closed Then
+                                            _timer.Stop()
+                                            Close()
+                                        Else
+                                            Display(manager.ProgressState)
+                                        End If
+                                    End Sub
         End Sub
 
-        Public Sub Display(state As ProgressState)
+        Private Sub Display(state As ProgressState)
             If state Is Nothing Then Return
             _header.Text = state.Header
             _message.Text = state.Message
