@@ -24,6 +24,7 @@ Namespace Global.SolbeLia.Wpf.AutomateWorks.UserInterface
         Public Property CancelAction As Action
 
         Public Sub New(application As Library.Application.Application)
+            ' The window shows only the state it is handed; it needs nothing of the application.
         End Sub
 
         ''' <summary>Settable from any thread, before the window exists too; ignored after CloseWindow.</summary>
