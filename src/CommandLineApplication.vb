@@ -195,11 +195,10 @@ Public Class CommandLineApplication
             Try
                 temporaryParser.Parse(arguments)
                 ' Only the first character of each value is used, e.g. "-ParameterSeparator ;;"
-                ' gives ';'. If parsing or indexing fails, for example on an empty value, the
-                ' catch keeps the defaults '=' and '|'. A value assigned before the failure is
-                ' kept.
-                vsep = CStr(parameterSeparator.TypedValue)(0)
-                psep = CStr(parameterValueSeparator.TypedValue)(0)
+                ' gives ';'. A separator that is not given, or given empty, keeps its default,
+                ' '|' or '='.
+                If Not String.IsNullOrEmpty(CStr(parameterSeparator.TypedValue)) Then vsep = CStr(parameterSeparator.TypedValue)(0)
+                If Not String.IsNullOrEmpty(CStr(parameterValueSeparator.TypedValue)) Then psep = CStr(parameterValueSeparator.TypedValue)(0)
             Catch ex As Exception
                 'Ignore exception since we only parse parameter value separators
             End Try
@@ -574,12 +573,12 @@ Public Class CommandLineApplication
         End Select
         Console.WriteLine(value.Message)
         Console.ResetColor()
+        If _log IsNot Nothing AndAlso _log.Root IsNot Nothing Then _log.Root.Add(value.ToXml)
 
         ' The field is read once so the checks and update below all use the same manager, even if
         ' Stopped clears the field meanwhile.
         Dim manager = _progressManager
-        ' Without a progress window the method ends here, so the feed logging below also happens
-        ' only with -ShowProgress.
+        ' Without a progress window the method ends here.
         If manager Is Nothing Then Return
         Dim maximum As Integer = 0, value0 As Integer = 0
         If manager.ProgressState IsNot Nothing Then
@@ -594,7 +593,6 @@ Public Class CommandLineApplication
         ElseIf TypeOf value Is CommandExecutedFeed Then
             value0 += 1
         End If
-        If _log IsNot Nothing AndAlso _log.Root IsNot Nothing Then _log.Root.Add(value.ToXml)
 
         Dim header As String
         If manager.ProgressState Is Nothing Then

@@ -81,6 +81,8 @@ Public Class CommandLineApplicationTests
         Assert.Contains("CreateJobSequencer: completed.", result.Output)
         Dim written = Job.Load(PathOf("new.xml"))
         Assert.Equal({"12345", "Flange"}, {written.Parameters("Number"), written.Parameters("Description")})
+        Run("-Mode", "CreateJob", "-Job", PathOf("new.xml"), "-ParameterValueSeparator", ":", "-Parameters", "Number:1|Description:X")
+        Assert.Equal("X", Job.Load(PathOf("new.xml")).Parameters("Description"))
     End Sub
 
     <Fact>
@@ -124,6 +126,8 @@ Public Class CommandLineApplicationTests
         Dim element = XDocument.Load(PathOf("log.xml")).Root.Element("UserFriendlyException")
         Assert.Contains("missing.xml", element.Element("Message").Value)
         Assert.NotNull(element.Element("StackTrace"))
+        Run("-Mode", "PrintJob", "-Job", SaveJob(), "-Log", PathOf("log.xml"))
+        Assert.Equal(2, XDocument.Load(PathOf("log.xml")).Root.Elements("CommandExecutedFeed").Count)
         Dim failed = Run("-Mode", "PrintJob", "-Job", SaveJob(), "-Log", PathOf("no/log.xml"))
         Assert.Equal(ExitCode.Error, failed.Code)
         Assert.Contains("Failed to save log file:", failed.Output)
