@@ -176,12 +176,12 @@ Public Class CommandLineApplication
             'example:
             '-Mode CreateJob -Mappings C:\Temp\Mapping.xml -Jobs "C:\Temp\Flange.pkg=C:\Temp\Flanges|C:\Temp\Parameters.xlsx=Parameters" -Model
             'Defining default parameter separators
-            Dim psep As Char = "="c
-            Dim vsep As Char = "|"c
+            Dim vsep As Char = "="c
+            Dim psep As Char = "|"c
 
 
-            Dim parameterSeparator As New StringCommand("ps", "ParameterSeparator", GetType(String), $"Parameter separator to use in parameters argument (default is '{vsep}')", "-ParameterSeparator |")
-            Dim parameterValueSeparator As New StringCommand("pvs", "ParameterValueSeparator", GetType(String), $"Parameter value separator to use in parameters argument (default is '{psep}')", "-ParameterValueSeparator =")
+            Dim parameterSeparator As New StringCommand("ps", "ParameterSeparator", GetType(String), $"Parameter separator to use in parameters argument (default is '{psep}')", "-ParameterSeparator |")
+            Dim parameterValueSeparator As New StringCommand("pvs", "ParameterValueSeparator", GetType(String), $"Parameter value separator to use in parameters argument (default is '{vsep}')", "-ParameterValueSeparator =")
             _commandLineParser.Commands.Add(parameterSeparator)
             _commandLineParser.Commands.Add(parameterValueSeparator)
 
@@ -197,15 +197,15 @@ Public Class CommandLineApplication
                 ' Only the first character of each value is used, e.g. "-ParameterSeparator ;;"
                 ' gives ';'. A separator that is not given, or given empty, keeps its default,
                 ' '|' or '='.
-                If Not String.IsNullOrEmpty(CStr(parameterSeparator.TypedValue)) Then vsep = CStr(parameterSeparator.TypedValue)(0)
-                If Not String.IsNullOrEmpty(CStr(parameterValueSeparator.TypedValue)) Then psep = CStr(parameterValueSeparator.TypedValue)(0)
+                If Not String.IsNullOrEmpty(CStr(parameterSeparator.TypedValue)) Then psep = CStr(parameterSeparator.TypedValue)(0)
+                If Not String.IsNullOrEmpty(CStr(parameterValueSeparator.TypedValue)) Then vsep = CStr(parameterValueSeparator.TypedValue)(0)
             Catch ex As Exception
                 'Ignore exception since we only parse parameter value separators
             End Try
 
-            Dim parametersCommand As New Library.Better.DictionaryCommand("parameters", psep, vsep)
+            Dim parametersCommand As New Library.Better.DictionaryCommand("parameters", vsep, psep)
             parametersCommand.Name = "Parameters"
-            parametersCommand.Example = $"-Parameters Number{psep}12345{vsep}Description{psep}Flange"
+            parametersCommand.Example = $"-Parameters Number{vsep}12345{psep}Description{vsep}Flange"
 
             _commandLineParser.Commands.Add(parametersCommand)
             _commandLineParser.Parse(arguments)
