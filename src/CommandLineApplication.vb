@@ -580,10 +580,10 @@ Public Class CommandLineApplication
         Dim manager = _progressManager
         ' Without a progress window the method ends here.
         If manager Is Nothing Then Return
-        Dim maximum As Integer = 0, value0 As Integer = 0
+        Dim maximum As Integer = 0, progressValue As Integer = 0
         If manager.ProgressState IsNot Nothing Then
             maximum = manager.ProgressState.Maximum
-            value0 = manager.ProgressState.Value
+            progressValue = manager.ProgressState.Value
         End If
 
         ' Maximum grows per created command and Value per executed one. For example, 3 created and
@@ -591,7 +591,7 @@ Public Class CommandLineApplication
         If TypeOf value Is CommandCreatedFeed Then
             maximum += 1
         ElseIf TypeOf value Is CommandExecutedFeed Then
-            value0 += 1
+            progressValue += 1
         End If
 
         Dim header As String
@@ -602,7 +602,7 @@ Public Class CommandLineApplication
         End If
         ' A new ProgressState is assigned each time rather than changing the current one. Minimum
         ' and IsIndeterminate keep their defaults.
-        manager.ProgressState = New ProgressState With {.Header = header, .Message = value.Message, .Maximum = maximum, .Value = value0}
+        manager.ProgressState = New ProgressState With {.Header = header, .Message = value.Message, .Maximum = maximum, .Value = progressValue}
 
     End Sub
 
