@@ -49,7 +49,6 @@ Public Class CommandLineApplication
     Private _userInterfaceFactory As IUserInterfaceFactory
     Private _modeFactory As ModeFactory
     Private _sequencerFactory As ApplicationSequencerFactory
-    Private _uiFactory As IUserInterfaceFactory
 
     Private _services As Services
 
@@ -342,7 +341,6 @@ Public Class CommandLineApplication
     Private Sub IApplicationHost_InitializeServices() Implements IApplicationHost.InitializeServices
         _userInterfaceFactory = New UserInterfaceFactory
 
-        Dim presenterType As Type = GetType(IPresenter)
         _modeFactory = New CallingAssemblyModeFactory(_application)
         _modeFactory.Initialize("CommandLineApplication")
 

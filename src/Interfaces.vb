@@ -32,9 +32,6 @@ Namespace Global.SolbeLia.Interfaces.Application
     Public Interface IApplicationModeDescriptor
     End Interface
 
-    Public Interface IPresenter
-    End Interface
-
     Public Interface IUserInterfaceFactory
         Inherits IDisposable
     End Interface
