@@ -32,7 +32,7 @@ Module Module1
 
             Dim app As New CommandLineApplication()
 
-            Return CInt(app.Run(arguments))
+            Return app.Run(arguments)
 
         Finally
 
